@@ -124,9 +124,8 @@ Module MainWorker
             Dim certificate As X509Certificate2 = Nothing
 
             If CBool(isPrinterActivated OrElse isEftposActivated) Then
-                certificate = New X509Certificate2()
                 Dim CertPassword As String = "CERTIFICATE_PASSWORD_PLACEHOLDER"
-                certificate.Import(cert, CertPassword, X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.MachineKeySet)
+                certificate = New X509Certificate2(cert, CertPassword, X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.MachineKeySet)
             End If
 
             retMsg = ActivateCertificate(certificate, ConneXAppInfo.ApplicationId, hostName)
