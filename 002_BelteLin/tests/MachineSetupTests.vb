@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
+Imports System.Text.RegularExpressions
 Imports CPLibrary
 Imports Microsoft.Win32
 Imports Xunit
@@ -78,6 +79,20 @@ Public Class MachineSetupTests
         AssertPortSetUp(Common.EftposAPIPort, ConfigureFirewall.EftposRuleName, False)
 
         Run("DeActivateMachine", print:=True, eftpos:=False)
+    End Sub
+
+    <Fact>
+    Public Sub EachStepCanRunAgain()
+        Run("ActivateMachine", print:=True, eftpos:=False)
+        Dim printed As String = Run("ActivateMachine", print:=True, eftpos:=False)
+
+        Assert.DoesNotMatch("(?i)exception (msg|when|while)", printed)
+        Assert.Single(Regex.Matches(Netsh($"advfirewall firewall show rule name=""{ConfigureFirewall.PrinterRuleName}"""), "Rule Name:"))
+
+        Run("DeActivateMachine", print:=True, eftpos:=False)
+        printed = Run("DeActivateMachine", print:=True, eftpos:=False)
+
+        Assert.DoesNotMatch("(?i)exception (msg|when|while)", printed)
     End Sub
 
     ''' <summary>
