@@ -22,7 +22,7 @@ Public Class MachineSetupTests
         Environment.SetEnvironmentVariable("PATH", stubs & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
 
         ' Each test starts with empty netsh tables and no test certificate in the store.
-        Dim netshTables As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), ".netsh")
+        Dim netshTables As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".netsh")
         If Directory.Exists(netshTables) Then Directory.Delete(netshTables, True)
         Using store As New X509Store(StoreName.My, StoreLocation.LocalMachine)
             store.Open(OpenFlags.ReadWrite)
