@@ -27,7 +27,7 @@ Module ConfigureFirewall
     Private Function CheckAndAddException(ruleName As String, portNo As Integer) As String
         Try
             ' An inbound rule of that name already lets the port through.
-            If RunNetsh($"advfirewall firewall show rule name=""{ruleName}""") = "" Then
+            If RuleExists(ruleName) Then
                 Return ""
             End If
             Return RunNetsh($"advfirewall firewall add rule name=""{ruleName}"" dir=in action=allow protocol=TCP localport={portNo}")
@@ -39,13 +39,17 @@ Module ConfigureFirewall
     Private Function RemoveException(ruleName As String) As String
         Try
             ' Nothing to remove when no rule of that name is there.
-            If RunNetsh($"advfirewall firewall show rule name=""{ruleName}""") <> "" Then
+            If Not RuleExists(ruleName) Then
                 Return ""
             End If
             Return RunNetsh($"advfirewall firewall delete rule name=""{ruleName}""")
         Catch ex As Exception
             Return ex.Message
         End Try
+    End Function
+
+    Private Function RuleExists(ruleName As String) As Boolean
+        Return RunNetsh($"advfirewall firewall show rule name=""{ruleName}""") = ""
     End Function
 
     ''' <summary>
