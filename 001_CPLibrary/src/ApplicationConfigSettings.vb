@@ -17,5 +17,6 @@ Public Class ApplicationConfigSettings
     Public CP_LoginCode As String = ""
     Public CP_DisableTill As Boolean = False
     Public CP_Server_Key As String = ""
+    Public CP_CertPassword As String = ""
     Public ExtensiveLogging As Boolean = False
 End Class

@@ -61,6 +61,8 @@ Public Class SettingsConfig
                 propertyValue = oApplicationSettings.CP_DisableTill
             Case "cp_server_key"
                 propertyValue = oApplicationSettings.CP_Server_Key
+            Case "cp_certpassword"
+                propertyValue = oApplicationSettings.CP_CertPassword
             Case "extensivelogging"
                 propertyValue = oApplicationSettings.ExtensiveLogging
         End Select
@@ -76,6 +78,10 @@ Public Class SettingsConfig
         ' text against "true".
         If isEncrypted Then
             propertyValue = Common.SimpleCrypt(propertyValue)
+        End If
+        ' An empty or null settings file loads as Nothing; the setting is then saved over the defaults.
+        If oApplicationSettings Is Nothing Then
+            oApplicationSettings = New ApplicationConfigSettings
         End If
 
         Select Case propertyName.ToLower()
@@ -113,6 +119,8 @@ Public Class SettingsConfig
                 End If
             Case "cp_server_key"
                 oApplicationSettings.CP_Server_Key = propertyValue
+            Case "cp_certpassword"
+                oApplicationSettings.CP_CertPassword = propertyValue
             Case "extensivelogging"
                 If Not String.IsNullOrEmpty(propertyValue) AndAlso propertyValue.Trim().ToLower() = "true" Then
                     oApplicationSettings.ExtensiveLogging = True

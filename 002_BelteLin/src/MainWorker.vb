@@ -124,7 +124,7 @@ Module MainWorker
             Dim certificate As X509Certificate2 = Nothing
 
             If CBool(isPrinterActivated OrElse isEftposActivated) Then
-                Dim CertPassword As String = "CERTIFICATE_PASSWORD_PLACEHOLDER"
+                Dim CertPassword As String = SettingsConfig.GetProperty("CP_CertPassword", CPLibrary.Common.EncryptConfigFields)
                 certificate = New X509Certificate2(cert, CertPassword, X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.MachineKeySet)
             End If
 
@@ -150,6 +150,7 @@ Module MainWorker
 
         AddFirewallException()
 
+        File.Delete(pemFile)
         WriteLog("FINISHED THE REGISTRATION PROCESS... PRESS ENTER TO CLOSE THIS WINDOW.", False)
 
     End Sub
@@ -428,6 +429,7 @@ Module MainWorker
 
         RemoveFirewallException()
 
+        File.Delete(pemFile)
         WriteLog("FINISHED THE DEREGISTRATION PROCESS... PRESS ENTER TO CLOSE THIS WINDOW.", False)
 
     End Sub
@@ -610,6 +612,7 @@ Module MainWorker
 
             Dim appConfig = New AppConfig()
             Dim connexCredentials = New ConnexMachineCredentials With {.LoginCode = appConfig.GetProperty("CP_LoginCode", CPLibrary.Common.EncryptConfigFields), .ClientKey = CPLibrary.Common.ClientKey, .MachineIP = machineIp, .RegistrationKey = appConfig.GetProperty("CP_Server_Key", CPLibrary.Common.EncryptConfigFields), .ApplicationVersion = ConneXAppInfo.AppVersion, .SupportsEftposMiddleware = True}
+            appConfig.Dispose()
 
             Dim url As Uri = CPLibrary.Common.CreateURI()
 
@@ -694,6 +697,7 @@ Module MainWorker
                 .RegistrationKey = appConfig.GetProperty("CP_Server_Key", CPLibrary.Common.EncryptConfigFields),
                 .ApplicationVersion = ConneXAppInfo.AppVersion
                 }
+            appConfig.Dispose()
 
             Dim url As Uri = CPLibrary.Common.CreateURI()
 

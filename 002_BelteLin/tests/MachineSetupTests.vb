@@ -29,8 +29,9 @@ Public Class MachineSetupTests
             store.RemoveRange(store.Certificates.Find(X509FindType.FindBySubjectDistinguishedName, CertSubject, False))
         End Using
 
-        ' The machine's certificate as PKCS#12 with the password that ActivateMachine uses; Mono reads it
-        ' only with SHA1/3DES encryption, which is what Mono.Security's PKCS12 writes.
+        ' The machine's certificate as PKCS#12 with the password that the CP_CertPassword setting holds; Mono
+        ' reads it only with SHA1/3DES encryption, which is what Mono.Security's PKCS12 writes.
+        SettingsConfig.SetProperty("CP_CertPassword", "till-cert-pass", Common.EncryptConfigFields)
         Using key As New RSACryptoServiceProvider(2048)
             Dim builder As New Mono.Security.X509.X509CertificateBuilder(3) With {
                 .SerialNumber = Guid.NewGuid().ToByteArray(),
@@ -42,7 +43,7 @@ Public Class MachineSetupTests
                 .Hash = "SHA256"
             }
             Dim certificate As New Mono.Security.X509.X509Certificate(builder.Sign(key))
-            Dim pkcs12 As New Mono.Security.X509.PKCS12() With {.Password = "CERTIFICATE_PASSWORD_PLACEHOLDER"}
+            Dim pkcs12 As New Mono.Security.X509.PKCS12() With {.Password = "till-cert-pass"}
             pkcs12.AddCertificate(certificate)
             pkcs12.AddPkcs8ShroudedKeyBag(key)
             certBytes = pkcs12.GetBytes()
