@@ -11,8 +11,8 @@ Imports System.Net.Http
 Module MainWorker
     Private arrInfo As Byte()
     Private Const AssembliesRequiredFolder As String = "AssembliesRequired"
-    Private isPrinterActivated As Object = False
-    Private isEftposActivated As Object = False
+    Private isPrinterActivated As Boolean = False
+    Private isEftposActivated As Boolean = False
     Private ConneXAppInfo As ConneXAppDetails = New ConneXAppDetails
 
     Public Sub Main(args As String())
@@ -93,7 +93,7 @@ Module MainWorker
             End If
 
             If strMode.Trim().ToLower() = "activate" Then
-                If CBool(isEftposActivated = False AndAlso isPrinterActivated = False) Then
+                If isEftposActivated = False AndAlso isPrinterActivated = False Then
                     WriteLog($"CAN'T CONTINUE WHEN BOTH Printing & Pc-EFTPOS Services are not configured.", True)
                     Exit Try
                 End If
@@ -123,7 +123,7 @@ Module MainWorker
 
             Dim certificate As X509Certificate2 = Nothing
 
-            If CBool(isPrinterActivated OrElse isEftposActivated) Then
+            If isPrinterActivated OrElse isEftposActivated Then
                 Dim CertPassword As String = SettingsConfig.GetProperty("CP_CertPassword", CPLibrary.Common.EncryptConfigFields)
                 certificate = New X509Certificate2(cert, CertPassword, X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.MachineKeySet)
             End If
@@ -161,7 +161,7 @@ Module MainWorker
 
         WriteLog("ADDING EXCEPTION TO WINDOWS FIREWALL - START", False)
 
-        If CBool(isEftposActivated) Then
+        If isEftposActivated Then
 
             WriteLog($"Putting exception for PC-EFTPOS service (Port '{CPLibrary.Common.EftposAPIPort}')", False)
 
@@ -174,7 +174,7 @@ Module MainWorker
             End If
         End If
 
-        If CBool(isPrinterActivated) Then
+        If isPrinterActivated Then
             WriteLog($"Putting exception for Printer service (Port '{CPLibrary.Common.PrinterAPIPort}')", False)
 
             retMsg = ConfigureFirewall.CheckAndAddExceptionForPrinting()
@@ -589,7 +589,7 @@ Module MainWorker
             WriteLog($"Windows Firewall Exception for PC-EFTPOS Service port {CPLibrary.Common.EftposAPIPort} removed successfully.", False)
         End If
 
-        If CBool(isPrinterActivated) Then
+        If isPrinterActivated Then
             WriteLog($"Removing Firewall exception for Printer service (Port '{CPLibrary.Common.PrinterAPIPort}') if found", False)
 
             retMsg = ConfigureFirewall.RemoveExceptionForPrinting()
