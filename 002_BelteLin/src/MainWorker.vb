@@ -349,10 +349,10 @@ Module MainWorker
 
                 WriteLog($"ADDING NEW SSL CERTIFICATE BINDING TO THE PORT {eftposPortNo}...", False)
 
-                Dim p1111 As Process = Process.Start(netshStartInfo)
+                Dim p As Process = Process.Start(netshStartInfo)
 
-                While (p1111 IsNot Nothing) AndAlso Not p1111.StandardOutput.EndOfStream
-                    WriteLog(p1111.StandardOutput.ReadLine(), False)
+                While (p IsNot Nothing) AndAlso Not p.StandardOutput.EndOfStream
+                    WriteLog(p.StandardOutput.ReadLine(), False)
                 End While
 
                 'Check Url ACL information
