@@ -117,8 +117,6 @@ Module MainWorker
     Private Sub ActivateMachine(hostName As String, cert As Byte())
         Dim retMsg = ""
 
-        Dim pemFile = Path.GetTempFileName()
-
         Try
 
             Dim certificate As X509Certificate2 = Nothing
@@ -150,7 +148,6 @@ Module MainWorker
 
         AddFirewallException()
 
-        File.Delete(pemFile)
         WriteLog("FINISHED THE REGISTRATION PROCESS... PRESS ENTER TO CLOSE THIS WINDOW.", False)
 
     End Sub
@@ -233,8 +230,6 @@ Module MainWorker
         Try
 
             ' Create a new process for our netshell command, run one after the other...
-
-            Dim str As New StringBuilder()
 
             Dim p1 As Process = Nothing
             Dim commandProcess As Process = Nothing
@@ -402,8 +397,6 @@ Module MainWorker
     Private Sub DeActivateMachine(hostName As String, cert As Byte())
         Dim retMsg = ""
 
-        Dim pemFile = Path.GetTempFileName()
-
         Try
 
             retMsg = DeActivateCertificate(ConneXAppInfo.ApplicationId, hostName)
@@ -429,7 +422,6 @@ Module MainWorker
 
         RemoveFirewallException()
 
-        File.Delete(pemFile)
         WriteLog("FINISHED THE DEREGISTRATION PROCESS... PRESS ENTER TO CLOSE THIS WINDOW.", False)
 
     End Sub
@@ -475,8 +467,6 @@ Module MainWorker
 
                 ' Create a new process for our netshell command, run one after the other...
 
-                Dim str As New StringBuilder()
-
                 Dim netshStartInfo As New ProcessStartInfo() With {
                         .CreateNoWindow = True,
                         .UseShellExecute = False,
@@ -518,8 +508,6 @@ Module MainWorker
             Try
 
                 ' Create a new process for our netshell command, run one after the other...
-
-                Dim str As New StringBuilder()
 
                 Dim netshStartInfo As New ProcessStartInfo() With {
                         .CreateNoWindow = True,
